@@ -15,6 +15,48 @@ Class ClientApplicationMainSettings
 End Class
 #End Region
 
+#Region " Class ClientApplication "
+''' <summary>
+''' Shows the splash, then creates the configured startup form with (args, info) and runs it as the
+''' main window. Its assemblies are found through AssemblyResolutionTools.
+''' </summary>
+Public Class ClientApplication
+
+    Public Const Configuration_StartupType As String = "Application.StartupType"
+
+    Public Shared Sub Execute(ByVal args() As String, ByVal info As ExecutableInfo)
+        If info Is Nothing Then
+            info = New ExecutableInfo()
+            If ClientApplicationMainSettings.AllowUIInteraction Then info.InitializeUI()
+        End If
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveAssembly
+
+        Try
+            Dim typeName As String = ClientApplicationMainSettings.StartupTypeName
+            If typeName Is Nothing Then typeName = ConfigurationManager.AppSettings(Configuration_StartupType)
+
+            info.SetProgress("Loading " + typeName, 1, 2)
+            Dim startupType As Type = AssemblyResolutionTools.GetTypeFromName(typeName)
+            info.SetProgress("Starting " + startupType.Name, 2, 2)
+            System.Windows.Forms.Application.Run(DirectCast(Activator.CreateInstance(startupType, args, info), Form))
+        Catch ex As Exception When ClientApplicationMainSettings.AllowUIInteraction
+            info.ReportException(ex)
+        Finally
+            info.Dispose()
+        End Try
+    End Sub
+
+    Friend Shared Function ResolveAssembly(ByVal sender As Object, ByVal e As ResolveEventArgs) As Assembly
+        Dim filePath As String = AssemblyResolutionTools.FindAssemblyFilePath(AssemblyResolutionTools.GetAssemblyName(e.Name))
+        If filePath Is Nothing Then Return Nothing
+        Return System.Reflection.Assembly.LoadFrom(filePath)
+    End Function
+
+    Private Sub New()
+    End Sub
+End Class
+#End Region
+
 #Region " Class ExecutableInfo "
 Partial Public Class ExecutableInfo
     Inherits MarshalByRefObject
