@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Reflection
 Imports System.Reflection.Emit
-Imports System.Threading
 Imports System.Windows.Forms
 Imports Xunit
 
