@@ -69,8 +69,9 @@ Friend Class AssemblyResolutionTools
 
         Dim i As Integer = fullTypeName.IndexOf(","c)
 
+        ' A type name without an assembly part names no assembly.
         If i = -1 Then
-            Return fullTypeName
+            Return String.Empty
         End If
 
         Return GetTypeName(fullTypeName.Substring(i + 1).Trim())

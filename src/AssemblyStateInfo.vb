@@ -22,10 +22,11 @@ Friend Class AssemblyStateInfo
   Public Sub New(ByVal filePath As String)
     Dim nameWithoutExtension As String = Path.GetFileNameWithoutExtension(filePath)
     ' An assembly already in the domain, loaded normally or reflection-only, is reused when its
-    ' simple name matches. Its details then come from that assembly, not from filePath.
+    ' simple name matches and it has a file location. Its details then come from that assembly,
+    ' not from filePath.
     Dim loadedAssembly As Assembly = FindLoadedAssembly(nameWithoutExtension)
 
-    If loadedAssembly IsNot Nothing Then
+    If loadedAssembly IsNot Nothing AndAlso Not String.IsNullOrEmpty(loadedAssembly.Location) Then
       InitClass(loadedAssembly, Nothing)
       Return
     End If

@@ -43,7 +43,7 @@ Public Class AssemblyResolutionToolsTests
         Assert.Equal("Some.Assembly", AssemblyResolutionTools.GetAssemblyName(" Some.Assembly , Version=1.0.0.0 "))
         Assert.Equal("Some.Assembly", AssemblyResolutionTools.GetAssemblyName("Some.Assembly"))
         Assert.Equal("Some.Assembly", AssemblyResolutionTools.GetAssemblyNameFromTypeName("Some.Type, Some.Assembly , Version=1.0.0.0"))
-        Assert.Equal("Some.Type", AssemblyResolutionTools.GetAssemblyNameFromTypeName("Some.Type"))
+        Assert.Equal(String.Empty, AssemblyResolutionTools.GetAssemblyNameFromTypeName("Some.Type"))
         Assert.Equal("Some.Type", AssemblyResolutionTools.GetTypeName(" Some.Type , Some.Assembly"))
     End Sub
 
@@ -52,6 +52,7 @@ Public Class AssemblyResolutionToolsTests
         Assert.Equal(GetType(Specialized.NameValueCollection), AssemblyResolutionTools.GetTypeFromName("system.collections.specialized.namevaluecollection, SYSTEM"))
         Assert.Equal("System.Runtime.Caching.MemoryCache", AssemblyResolutionTools.GetTypeFromName("System.Runtime.Caching.MemoryCache, System.Runtime.Caching").FullName)
         Assert.Equal(GetType(SelfClosingForm), AssemblyResolutionTools.GetTypeFromName(GetType(SelfClosingForm).AssemblyQualifiedName))
+        Assert.Equal(GetType(String), AssemblyResolutionTools.GetTypeFromName("System.String"))
 
         Dim ex As ApplicationException = Assert.Throws(Of ApplicationException)(Function() AssemblyResolutionTools.GetTypeFromName("System.Nothing, system.NoSuchAssembly"))
         Assert.Equal("Unknown assembly system.NoSuchAssembly", ex.Message)

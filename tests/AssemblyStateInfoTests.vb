@@ -34,6 +34,10 @@ Public Class AssemblyStateInfoTests
         Assert.Same(launcher, loaded.Assembly)
         Assert.Equal("VALDEZOMIMApplication.exe", loaded.FileName)
         Assert.Equal(New FileInfo(launcher.Location).Length, loaded.FileSize)
+
+        ' An assembly of that name loaded from bytes has no location: the file itself is read.
+        Reflection.Assembly.Load(IO.File.ReadAllBytes(EmitAssembly(file.DirectoryName, "SnapshotBytes")))
+        Assert.Equal("SnapshotBytes.dll", New AssemblyStateInfo(Path.Combine(file.DirectoryName, "SnapshotBytes.dll")).FileName)
     End Sub
 
     <Fact>
