@@ -1,6 +1,3 @@
-Imports System.ComponentModel
-Imports VALDEZO.MIM.Application.AssemblyStateInfo
-
 #Region " Class ART "
 ''' <summary>
 ''' Forwards every call unchanged to AssemblyResolutionTools, so behaviour and exceptions are the

@@ -1,10 +1,8 @@
 Imports System.IO
 Imports System.Reflection
 Imports System.Configuration
-Imports System.ComponentModel
 Imports System.Collections.Generic
 Imports System.Runtime.InteropServices
-Imports VALDEZO.MIM.Application.AssemblyStateInfo
 
 ''' <summary>
 ''' Locates assembly files under BasePath and the folders configured in appSettings, and

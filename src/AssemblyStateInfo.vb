@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Reflection
 Imports System.Diagnostics
-Imports FileInfo = System.IO.FileInfo
 
 ''' <summary>
 ''' Snapshot of an assembly's identity and file details that round-trips through a fixed binary

@@ -1,9 +1,7 @@
 Imports System.IO
 Imports System.Threading
-Imports System.Resources
 Imports System.Reflection
 Imports System.Windows.Forms
-Imports VALDEZO.MIM.Application.AssemblyStateInfo
 
 #Region " Class ClientApplicationMainSettings "
 Class ClientApplicationMainSettings
