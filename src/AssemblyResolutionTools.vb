@@ -267,7 +267,7 @@ Friend Class AssemblyResolutionTools
     Friend Shared Function IsDebug() As Boolean
         Dim debug As Boolean = False
         ' A missing or unparsable value leaves the result False.
-        If Not debug AndAlso ConfigurationManager.AppSettings(ApplicationDebug_ConfigKey) IsNot Nothing Then
+        If ConfigurationManager.AppSettings(ApplicationDebug_ConfigKey) IsNot Nothing Then
             Boolean.TryParse(ConfigurationManager.AppSettings(ApplicationDebug_ConfigKey), debug)
         End If
         Return debug
