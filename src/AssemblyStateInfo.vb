@@ -69,8 +69,7 @@ Friend Class AssemblyStateInfo
 
     ' An assembly loaded from bytes has an empty Location, so InitClass takes the file details
     ' from the provider.
-    Dim a As Assembly = System.Reflection.Assembly.ReflectionOnlyLoad(AssemblyLoadData)
-    InitClass(a, provider)
+    InitClass(System.Reflection.Assembly.ReflectionOnlyLoad(AssemblyLoadData), provider)
   End Sub
 
   Private Sub InitClass(ByVal sourceAssembly As Assembly, ByVal stateProvider As IAssemblyStateInfoProvider)
